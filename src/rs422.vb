@@ -317,6 +317,7 @@ Public Class rs422
 
 #Region "Wysłanie polecenia normalnej pracy"
     Public Sub wyslij_polecenie_normalnej_pracy()
+        wyslij_polecenie_do_botladera(22)
     End Sub
 #End Region
 
@@ -355,10 +356,9 @@ Public Class rs422
 
 #Region "Komenda przekazania 2 bajtów nr strony"
     Public Sub wyslij_strone(ByVal nr_strony As Int16)
-        ' CByte throws OverflowException for page numbers outside 0 to 255, and the high byte is
-        ' always sent as 0.
-        Dim mlodsze_slowo As Byte = CByte(nr_strony)
-        Dim strosze_slowo As Byte = 0
+        ' The page number goes as its low byte, then its high byte.
+        Dim mlodsze_slowo As Byte = CByte(nr_strony And 255)
+        Dim strosze_slowo As Byte = CByte(nr_strony >> 8)
         ' dlugosc_ramki is not set here, so the header carries the length of the last command
         ' sent.
         wyslij_naglowek()
