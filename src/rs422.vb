@@ -52,14 +52,9 @@ Public Class rs422
 #End Region
 #Region "Odbiór ramki"
     Function odbierz_ramke() As Boolean
-        Dim dlugosc_odebranej_ramki As Integer = 0
         Dim indeks_oczekiwania As Integer
-        Dim indeks_ramki As Integer
-        Dim degbug_tekst_odebranej_ramki As String
 
         Dim ilosc_oczekiwanych_bajtow As Integer = 0
-        Dim j As Integer = 0
-        indeks_oczekiwania = 0
         ' Waits about 21 x 15 ms = 315 ms while keeping the UI responsive, then takes whatever has
         ' arrived. A reply arriving later is not read by this call.
         For indeks_oczekiwania = 0 To 20
@@ -74,9 +69,7 @@ Public Class rs422
             Dim bufor_testowy(ilosc_oczekiwanych_bajtow) As Byte 'deklaracja tablicy.
             rs_port_new.Read(bufor_testowy, 0, ilosc_oczekiwanych_bajtow)
 
-            degbug_tekst_odebranej_ramki = ""
             For licznik_zapisanych_bajtów = 0 To ilosc_oczekiwanych_bajtow
-                degbug_tekst_odebranej_ramki = degbug_tekst_odebranej_ramki & Chr(bufor_testowy(licznik_zapisanych_bajtów))
                 bajta(licznik_zapisanych_bajtów) = bufor_testowy(licznik_zapisanych_bajtów)
             Next
         Catch ex As Exception
@@ -87,7 +80,6 @@ Public Class rs422
 #End Region
 #Region "3. Sprawdzenie poprawności bajtów"
 
-        Dim licznik_synchro As Integer
         Dim synchro_odebrano As Boolean = False
 
         Dim poczatek_ramki As Integer = 0
@@ -114,15 +106,14 @@ Public Class rs422
                 End While
 
                 Dim dlugosc_oczekiwanej_ramki As Integer
-                Dim suma_kontrolna_ROPI As UInt16
                 Dim pozycja_sumy_kontrolnej As Integer
                 Dim typ_ramki As Integer
 
                 ' Frame layout from poczatek_ramki: address in 2 bytes with the low byte first,
                 ' then type, then length, data from +4, and the CRC in the last two bytes. The
                 ' length counts everything after the sync bytes, including the CRC.
-                typ_ramki = CType(bajta(poczatek_ramki + 2), Integer)
-                dlugosc_oczekiwanej_ramki = CType(bajta(poczatek_ramki + 3), Integer)
+                typ_ramki = bajta(poczatek_ramki + 2)
+                dlugosc_oczekiwanej_ramki = bajta(poczatek_ramki + 3)
 
                 ' A length byte of 200 stands for a 518-byte frame, which one byte cannot hold.
                 If (dlugosc_oczekiwanej_ramki = 200) Then
@@ -135,19 +126,15 @@ Public Class rs422
                 pozycja_sumy_kontrolnej = poczatek_ramki + dlugosc_oczekiwanej_ramki
 
 
-                Dim bajt1 As Byte
                 Dim i As Integer
                 Dim plc_odebrany_crc_sum As UInt16 = 0
 
                 For i = poczatek_ramki To pozycja_sumy_kontrolnej - 1 - 2
-                    bajt1 = bajta(i)
-                    plc_odebrany_crc_sum = crc_xmodem_update(plc_odebrany_crc_sum, bajt1)
+                    plc_odebrany_crc_sum = crc_xmodem_update(plc_odebrany_crc_sum, bajta(i))
                 Next
 
                 Dim odebrana_suma_kontrolna(1) As Byte
                 Dim odebrana_suma_kontrolna_short As UInt16
-                odebrana_suma_kontrolna(0) = 0
-                odebrana_suma_kontrolna(1) = 0
 
                 odebrana_suma_kontrolna(0) = bajta(pozycja_sumy_kontrolnej - 2)
                 odebrana_suma_kontrolna(1) = bajta(pozycja_sumy_kontrolnej - 1)
@@ -253,7 +240,7 @@ Public Class rs422
 
 #Region "Wysłanie długości ramki"
     Private Sub wyslij_dlugosc_ramki()
-        wyslij_bajt(CByte(dlugosc_ramki))
+        wyslij_bajt(dlugosc_ramki)
     End Sub
 #End Region
 
@@ -265,7 +252,7 @@ Public Class rs422
 
 #Region "Wysłanie typu ramki"
     Private Sub wyslij_typ_ramki()
-        wyslij_bajt(CByte(typ_ramki))
+        wyslij_bajt(typ_ramki)
     End Sub
 #End Region
 
@@ -366,7 +353,7 @@ Public Class rs422
         wyslij_bajt(mlodsze_slowo)
         wyslij_bajt(strosze_slowo)
         Dim i As Integer
-        For i = CType(0, Integer) To CType(255, Integer)
+        For i = 0 To 255
             wyslij_bajt(wysylana_zawartosc_strony(i))
         Next
         wyslij_sume_kontrolna()
