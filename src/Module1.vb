@@ -18,7 +18,7 @@ Module Module1
     Public nazwa_portu_com As String
     Public nr_ustawianego_loggera As UInt32
 
-    Public bufor_debranej_strony_SD(512) As Byte
+    Public bufor_odebranej_strony_SD(512) As Byte
 
     Public przeznaczenie_pliku As Byte
     Public potwierdzone_przeznaczenie_pliku As Byte

@@ -66,11 +66,11 @@ Public Class rs422
         Try
             Dim licznik_zapisanych_bajtów As Integer
             ilosc_oczekiwanych_bajtow = rs_port_new.BytesToRead()
-            Dim bufor_testowy(ilosc_oczekiwanych_bajtow) As Byte 'deklaracja tablicy.
-            rs_port_new.Read(bufor_testowy, 0, ilosc_oczekiwanych_bajtow)
+            Dim odebrane_bajty(ilosc_oczekiwanych_bajtow) As Byte 'deklaracja tablicy.
+            rs_port_new.Read(odebrane_bajty, 0, ilosc_oczekiwanych_bajtow)
 
             For licznik_zapisanych_bajtów = 0 To ilosc_oczekiwanych_bajtow
-                bajta(licznik_zapisanych_bajtów) = bufor_testowy(licznik_zapisanych_bajtów)
+                bajta(licznik_zapisanych_bajtów) = odebrane_bajty(licznik_zapisanych_bajtów)
             Next
         Catch ex As Exception
             MsgBox("Transmision interrupted!")
@@ -83,20 +83,20 @@ Public Class rs422
         Dim synchro_odebrano As Boolean = False
 
         Dim poczatek_ramki As Integer = 0
-        Dim licznik_synchro2 As Integer = 0
+        Dim licznik_synchro As Integer = 0
         Try
 
             ' A frame starts after at least five 170 bytes in a row. The While below skips any
             ' further 170s, so poczatek_ramki lands on the first address byte.
             For poczatek_ramki = 0 To 2000
                 If (bajta(poczatek_ramki) = 170) Then
-                    licznik_synchro2 = licznik_synchro2 + 1
-                    If (licznik_synchro2 = 5) Then
+                    licznik_synchro = licznik_synchro + 1
+                    If (licznik_synchro = 5) Then
                         synchro_odebrano = True
                         Exit For
                     End If
                 Else
-                    licznik_synchro2 = 0
+                    licznik_synchro = 0
                 End If
             Next
 
@@ -127,10 +127,10 @@ Public Class rs422
 
 
                 Dim i As Integer
-                Dim plc_odebrany_crc_sum As UInt16 = 0
+                Dim obliczona_suma_kontrolna As UInt16 = 0
 
                 For i = poczatek_ramki To pozycja_sumy_kontrolnej - 1 - 2
-                    plc_odebrany_crc_sum = crc_xmodem_update(plc_odebrany_crc_sum, bajta(i))
+                    obliczona_suma_kontrolna = crc_xmodem_update(obliczona_suma_kontrolna, bajta(i))
                 Next
 
                 Dim odebrana_suma_kontrolna(1) As Byte
@@ -141,7 +141,7 @@ Public Class rs422
 
                 odebrana_suma_kontrolna_short = BitConverter.ToUInt16(odebrana_suma_kontrolna, 0)
 
-                If (odebrana_suma_kontrolna_short = plc_odebrany_crc_sum) Then
+                If (odebrana_suma_kontrolna_short = obliczona_suma_kontrolna) Then
                     wykonaj_obsluge_odebranego_zadania(typ_ramki, poczatek_ramki)
                 End If
             End If
@@ -344,14 +344,14 @@ Public Class rs422
 #Region "Komenda przekazania 2 bajtów nr strony"
     Public Sub wyslij_strone(ByVal nr_strony As Int16)
         ' The page number goes as its low byte, then its high byte.
-        Dim mlodsze_slowo As Byte = CByte(nr_strony And 255)
-        Dim strosze_slowo As Byte = CByte(nr_strony >> 8)
+        Dim mlodszy_bajt As Byte = CByte(nr_strony And 255)
+        Dim starszy_bajt As Byte = CByte(nr_strony >> 8)
         ' dlugosc_ramki is not set here, so the header carries the length of the last command
         ' sent.
         wyslij_naglowek()
         wyslij_bajt(1)
-        wyslij_bajt(mlodsze_slowo)
-        wyslij_bajt(strosze_slowo)
+        wyslij_bajt(mlodszy_bajt)
+        wyslij_bajt(starszy_bajt)
         Dim i As Integer
         For i = 0 To 255
             wyslij_bajt(wysylana_zawartosc_strony(i))
