@@ -16,7 +16,7 @@ Public Class rs422
 
 #End Region
 
-#Region "3 Wykonanie obsługi odebranej ramki"
+#Region "Wykonanie obsługi odebranej ramki"
 
     ''' <summary>
     ''' Runs only for frames whose CRC matched. potwierdzenie takes the type of every such reply,
@@ -62,7 +62,7 @@ Public Class rs422
             Thread.Sleep(15)
         Next
 
-#Region "2. Odebranie wszystkich bajtów w buforze"
+#Region "Odebranie wszystkich bajtów w buforze"
         Try
             Dim licznik_zapisanych_bajtów As Integer
             ilosc_oczekiwanych_bajtow = rs_port_new.BytesToRead()
@@ -78,7 +78,7 @@ Public Class rs422
         End Try
 
 #End Region
-#Region "3. Sprawdzenie poprawności bajtów"
+#Region "Sprawdzenie poprawności bajtów"
 
         Dim synchro_odebrano As Boolean = False
 
@@ -285,7 +285,7 @@ Public Class rs422
     End Sub
 
     Public Sub wyslij_polecenie_odczytu_stanu()
-        wyslij_polecenie(1)
+        wyslij_polecenie(kod_polecenia_odczytu_stanu)
     End Sub
 #End Region
 
