@@ -56,7 +56,7 @@ Module Module1
     ''' keeps the running value and starts it at 0. Sender and receiver must feed the same bytes in
     ''' the same order, and neither includes the 170 sync bytes.
     ''' </summary>
-    Function crc_xmodem_update(ByVal crc As UInt16, ByVal data As [Byte]) As UInt16
+    Function crc_xmodem_update(ByVal crc As UInt16, ByVal data As Byte) As UInt16
         crc = crc Xor (CType(data, UInt16) << 8)
         Dim i As Integer
         For i = 0 To 7

@@ -197,13 +197,13 @@ Public Class rs422
         Next
     End Sub
     Private Sub wyslij_int16(ByVal s As Integer)
-        Dim bajtf As [Byte]()
+        Dim bajtf As Byte()
         bajtf = BitConverter.GetBytes(s)
         wyslij_bajt(bajtf(0))
         wyslij_bajt(bajtf(1))
     End Sub
     Private Sub wyslij_int32(ByVal val As UInt32)
-        Dim bajtf As [Byte]()
+        Dim bajtf As Byte()
         bajtf = BitConverter.GetBytes(val)
         wyslij_bajt(bajtf(0))
         wyslij_bajt(bajtf(1))
@@ -211,7 +211,7 @@ Public Class rs422
         wyslij_bajt(bajtf(3))
     End Sub
     Private Sub wyslij_int16_CRC(ByVal s As Integer)
-        Dim bajtf As [Byte]()
+        Dim bajtf As Byte()
 
         bajtf = BitConverter.GetBytes(s)
 
@@ -223,7 +223,7 @@ Public Class rs422
     End Sub
 
     Private Sub wyslij_16(ByVal val As Double)
-        Dim bajtf As [Byte]()
+        Dim bajtf As Byte()
         Dim var As Int16 = 0
         var = val
         bajtf = BitConverter.GetBytes(var)
